@@ -97,7 +97,7 @@ Class Player
 
 
     Public Sub changeStatus(ByVal source As Object, ByVal prop As Boolean, ByVal part1 As String, ByVal part2 As String)
-        source.Source = getImageSource(IIf(prop, "pack://application:,,/images/" & part1, "pack://application:,,/images/" & part2))
+        source.Source = getImageSource(IIf(prop, "pack://application:,,,/images/" & part1, "pack://application:,,,/images/" & part2))
     End Sub
 
     Private Function getImageSource(ByVal path As String) As ImageSource
