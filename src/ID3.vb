@@ -47,7 +47,7 @@ Public Class ID3
         Public Size As Integer
         ReadOnly Property Extended() As Boolean
             Get
-                Return (Flags And &H20) = &H20
+                Return (Flags And &H40) = &H40
             End Get
         End Property
 
@@ -107,58 +107,66 @@ Public Class ID3
         Dim br As New BinaryReader(fs)
         Dim result As New List(Of Frame)
 
-        If Not System.IO.File.Exists(filename) Or Not (System.IO.Path.GetExtension(filename).ToLower() = ".mp3") Then
-            Return result
-        End If
-
         Try
-            If Not New String(br.ReadChars(3)) = "ID3" Then
+            If Not System.IO.File.Exists(filename) Or Not (System.IO.Path.GetExtension(filename).ToLower() = ".mp3") Then
                 Return result
             End If
-        Catch
-            Debug.Print("foo @ " & filename)
-        End Try
-        tag.Version.Major = br.ReadByte()
-        tag.Version.Minor = br.ReadByte()
-        tag.Flags = br.ReadByte()
-        tag.Size = readSynch4(br)
-        If tag.Extended Then
-            getExtendedHeader(br)
-        End If
 
-        Do
-            Dim fnl As Integer = If(tag.Version.Major = 2, 3, 4)
-            'Lese die Frames aus
-            Dim currentFrame As New Frame(tag)
-            currentFrame.Name = ByteArrayToString(br.ReadBytes(fnl))
-            'Abbruch erkennen
-            If currentFrame.Name = New String(Chr(0), fnl) Then
-                Exit Do
-            End If
-            If Text.RegularExpressions.Regex.Match(currentFrame.Name, "[^A-Z0-9]").Success Then
-                Exit Do
-            End If
-            currentFrame.Size = If(tag.Version.Major = 2, readSynch3(br), readSynch4(br))
-            currentFrame.Flags0 = br.ReadByte()
-            currentFrame.Flags1 = br.ReadByte()
             Try
-                If currentFrame.Size = 0 Then
-                    currentFrame.Data = ""
-                    currentFrame.Encoding = 0
-                Else
-                    currentFrame.Encoding = br.ReadByte()
-                    If currentFrame.Encoding < 4 Then
-                        currentFrame.Data = ByteArrayToString(readFrameBytes(br, currentFrame.Size - 1))
-                    Else
-                        currentFrame.Data = Chr(currentFrame.Encoding) & ByteArrayToString(readFrameBytes(br, currentFrame.Size - 1))
-                    End If
+                If Not New String(br.ReadChars(3)) = "ID3" Then
+                    Return result
                 End If
-            Catch ex As Exception
-                MessageBox.Show(ex.Message)
+            Catch
+                Debug.Print("foo @ " & filename)
             End Try
-            result.Add(currentFrame)
-        Loop While (br.BaseStream.Position <= Convert.ToInt64(tag.Size))
-        fs.Close()
+            tag.Version.Major = br.ReadByte()
+            tag.Version.Minor = br.ReadByte()
+            tag.Flags = br.ReadByte()
+            tag.Size = readSynch4(br)
+            If tag.Extended Then
+                getExtendedHeader(br)
+            End If
+
+            Do
+                Dim fnl As Integer = If(tag.Version.Major = 2, 3, 4)
+                'Lese die Frames aus
+                Dim currentFrame As New Frame(tag)
+                currentFrame.Name = ByteArrayToString(br.ReadBytes(fnl))
+                'Abbruch erkennen
+                If currentFrame.Name = New String(Chr(0), fnl) Then
+                    Exit Do
+                End If
+                If Text.RegularExpressions.Regex.Match(currentFrame.Name, "[^A-Z0-9]").Success Then
+                    Exit Do
+                End If
+                ' Only version 2.4 writes frame sizes synchsafe; 2.2 and 2.3 write a plain integer as
+                ' long as the frame name, and 2.2 frames carry no flag bytes.
+                currentFrame.Size = If(tag.Version.Major = 4, readSynch4(br), readInteger(br, fnl))
+                If tag.Version.Major > 2 Then
+                    currentFrame.Flags0 = br.ReadByte()
+                    currentFrame.Flags1 = br.ReadByte()
+                End If
+                Try
+                    If currentFrame.Size = 0 Then
+                        currentFrame.Data = ""
+                        currentFrame.Encoding = 0
+                    Else
+                        currentFrame.Encoding = br.ReadByte()
+                        If currentFrame.Encoding < 4 Then
+                            currentFrame.Data = decodeText(currentFrame.Encoding, readFrameBytes(br, currentFrame.Size - 1))
+                        Else
+                            currentFrame.Data = Chr(currentFrame.Encoding) & ByteArrayToString(readFrameBytes(br, currentFrame.Size - 1))
+                        End If
+                    End If
+                Catch ex As Exception
+                    MessageBox.Show(ex.Message)
+                    Exit Do
+                End Try
+                result.Add(currentFrame)
+            Loop While (br.BaseStream.Position <= Convert.ToInt64(tag.Size))
+        Finally
+            fs.Close()
+        End Try
 
         Return result
     End Function
@@ -182,6 +190,20 @@ Public Class ID3
         Return Result.ToString
     End Function
 
+    ''' <summary>
+    ''' Encoding byte 0 is ISO-8859-1, 1 UTF-16 with a byte order mark, 2 UTF-16BE, 3 UTF-8.
+    ''' </summary>
+    Private Shared Function decodeText(ByVal encoding As Byte, ByVal Data() As Byte) As String
+        Select Case encoding
+            Case 1, 2
+                Return New StreamReader(New MemoryStream(Data), System.Text.Encoding.BigEndianUnicode, True).ReadToEnd()
+            Case 3
+                Return System.Text.Encoding.UTF8.GetString(Data)
+            Case Else
+                Return ByteArrayToString(Data)
+        End Select
+    End Function
+
     Private Shared Function getExtendedHeader(ByVal br As BinaryReader) As ExtendedHeader
         Dim ret As New ExtendedHeader()
         ret.Size = readSynch4(br)
@@ -195,7 +217,7 @@ Public Class ID3
             If Not Convert.ToInt32(br.ReadByte()) = &H5 Then
                 Throw New Exception()
             End If
-            ret.Size = readSynch5(br)
+            ret.CRC = readSynch5(br)
         End If
         If ret.Restrictions Then
             'Die Daten einfach lesen weil noch unbekannt was es ist
@@ -203,6 +225,14 @@ Public Class ID3
             ret.RestrictionFlags = br.ReadByte()
         End If
         Return (ret)
+    End Function
+
+    Private Shared Function readInteger(ByVal br As BinaryReader, ByVal count As Integer) As Integer
+        Dim value As Integer = 0
+        For Each b As Byte In br.ReadBytes(count)
+            value = value * &H100 + b
+        Next
+        Return value
     End Function
 
     Private Shared Function readSynch3(ByVal br As BinaryReader) As Integer
