@@ -80,6 +80,11 @@ Public Class Media
         initLibrary()
     End Sub
 
+    ''' <summary>
+    ''' Synchronized like initLibrary and addMediaElement: the first run's scan adds media on its own
+    ''' thread, and items and the connection must not be used by two threads at once.
+    ''' </summary>
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.Synchronized)>
     Public Function searchMediaFiles(ByVal tag As String) As List(Of mediaElement)
         Dim result As New List(Of mediaElement)
         Dim query As New System.Data.SqlServerCe.SqlCeCommand("SELECT DISTINCT media FROM id3tag WHERE value LIKE @p", Me.cn)
@@ -90,6 +95,7 @@ Public Class Media
                 result.Add(Me.items.Item(res.Item("media")))
             End While
         End If
+        res.Close()
         Return result
     End Function
 
@@ -98,19 +104,29 @@ Public Class Media
         t.Start(dir)
     End Sub
 
+    ''' <summary>
+    ''' A folder that can't be listed, or a file that can't be read, is left out and the scan goes on.
+    ''' </summary>
     Sub scanWorker(ByVal dir As String)
         Dim _file As String
-        For Each _file In IO.Directory.GetFiles(dir)
-            If (IO.Path.GetExtension(_file) = ".mp3") Then
-                Me.addMediaElement(_file)
-            End If
-        Next
-        Dim _dir As String
-        For Each _dir In System.IO.Directory.GetDirectories(dir)
-            Me.scanWorker(_dir)
-        Next
+        Try
+            For Each _file In IO.Directory.GetFiles(dir)
+                If (IO.Path.GetExtension(_file).ToLower() = ".mp3") Then
+                    Try
+                        Me.addMediaElement(_file)
+                    Catch
+                    End Try
+                End If
+            Next
+            Dim _dir As String
+            For Each _dir In System.IO.Directory.GetDirectories(dir)
+                Me.scanWorker(_dir)
+            Next
+        Catch
+        End Try
     End Sub
 
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.Synchronized)>
     Sub initLibrary()
         Dim query As New System.Data.SqlServerCe.SqlCeCommand("SELECT * FROM media", Me.cn)
         Dim res As System.Data.SqlServerCe.SqlCeResultSet = query.ExecuteResultSet(System.Data.SqlServerCe.ResultSetOptions.Scrollable)
@@ -151,6 +167,7 @@ Public Class Media
         End If
     End Sub
 
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.Synchronized)>
     Public Function addMediaElement(ByVal filename As String) As mediaElement
         filename = New IO.DirectoryInfo(filename).FullName
         If Me.items.ContainsKey(filename) Then
@@ -164,7 +181,7 @@ Public Class Media
         Dim title As String = IO.Path.GetFileNameWithoutExtension(filename)
 
         Dim _e = ".mp3;.avi;.mpg;.mpeg;.wav;.mid;.midi;.wav;.wma;.wmv".Split(";")
-        If Not _e.Contains(IO.Path.GetExtension(filename)) Then
+        If Not _e.Contains(IO.Path.GetExtension(filename).ToLower()) Then
             Return Nothing
         End If
 

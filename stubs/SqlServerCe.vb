@@ -100,6 +100,10 @@ Namespace System.Data.SqlServerCe
             Return reader.Read()
         End Function
 
+        Public Sub Close()
+            reader.Close()
+        End Sub
+
         ReadOnly Property Item(ByVal columnName As String) As Object
             Get
                 Return reader(columnName)
