@@ -187,15 +187,14 @@ Public Class Controller
         Dim data As Object
         Dim M As Media.mediaElement
         data = e.Data.GetData(DataFormats.FileDrop, True)
-        ' GetExtension includes the leading dot, and Contains compares exactly, so ".MP3" does not
-        ' match ".mp3".
+        ' GetExtension includes the leading dot; it is lowered so ".MP3" matches ".mp3".
         Dim exts As String() = ".mp3;.avi;.mpg;.mpeg;.wav;.mid;.midi;.wav;.wma;.wmv".Split(";")
 
         For Each str As String In data
-            If (New IO.DirectoryInfo(str).Attributes = FileAttributes.Directory) Then
+            If New IO.DirectoryInfo(str).Attributes.HasFlag(FileAttributes.Directory) Then
                 Me.addDirectory(str)
             Else
-                If (exts.Contains(IO.Path.GetExtension(str))) Then
+                If (exts.Contains(IO.Path.GetExtension(str).ToLower())) Then
                     M = mlib.addMediaElement(str)
                     mplaylist.addFile(M)
                 End If
