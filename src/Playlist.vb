@@ -91,34 +91,38 @@ Public Class Playlist
         Dim reader As StreamReader
         reader = Encoding.detectFile(New FileStream(filename, FileMode.Open, FileAccess.Read))
 
-        If Not reader.ReadLine = "#EXTM3U" Then
-            Return pl
-        End If
-        While Not reader.EndOfStream
-            Dim zeile = reader.ReadLine()
-            If (zeile.Length = 0) Then
-                'Keine weitere Verarbeitung nötig
-            ElseIf zeile.StartsWith("#EXTINF:") Then
-                Dim mf = reader.ReadLine()
-                Dim metaArr = zeile.Split(",")
-                Dim title As String = ""
-                If (metaArr.Length = 2) Then
-                    title = metaArr(1)
-                Else
-                    title = IO.Path.GetFileName(mf)
-                End If
-                If Not (mf.Substring(1, 1) = ":") Then
-                    mf = playlistFolder + IO.Path.DirectorySeparatorChar + mf
-                End If
-                If Not File.Exists(mf) Then
-                    Continue While
-                End If
-                Dim fn As IO.DirectoryInfo
-                fn = New IO.DirectoryInfo(mf)
-                pl.addFile(Controller.instance(Nothing).Library.addMediaElement(fn.FullName))
+        Try
+            If Not reader.ReadLine = "#EXTM3U" Then
+                Return pl
             End If
-        End While
-        reader.Close()
+            While Not reader.EndOfStream
+                Dim zeile = reader.ReadLine()
+                If (zeile.Length = 0) Then
+                    'Keine weitere Verarbeitung nötig
+                ElseIf zeile.StartsWith("#EXTINF:") Then
+                    Dim mf = reader.ReadLine()
+                    If mf Is Nothing Then Exit While
+                    Dim metaArr = zeile.Split(",")
+                    Dim title As String = ""
+                    If (metaArr.Length = 2) Then
+                        title = metaArr(1)
+                    Else
+                        title = IO.Path.GetFileName(mf)
+                    End If
+                    If Not (mf.Substring(1, 1) = ":") Then
+                        mf = playlistFolder + IO.Path.DirectorySeparatorChar + mf
+                    End If
+                    If Not File.Exists(mf) Then
+                        Continue While
+                    End If
+                    Dim fn As IO.DirectoryInfo
+                    fn = New IO.DirectoryInfo(mf)
+                    pl.addFile(Controller.instance(Nothing).Library.addMediaElement(fn.FullName))
+                End If
+            End While
+        Finally
+            reader.Close()
+        End Try
         Return pl
     End Function
 
