@@ -87,8 +87,13 @@ Public Class Library
         updatePlaylistSource()
     End Sub
 
+    ''' <summary>
+    ''' Setting ItemsSource to the list it already holds changes nothing, so the items are refreshed
+    ''' as well: a drop adds to the same list.
+    ''' </summary>
     Sub updatePlaylistSource()
         Me.lvPlaylist.ItemsSource = Playr.Controller.instance(Nothing).Playlist.items
+        Me.lvPlaylist.Items.Refresh()
     End Sub
 
     Private Sub lvPlaylist_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles lvPlaylist.MouseDoubleClick
