@@ -128,12 +128,12 @@ Public Class ID3
             End If
 
             Do
-                Dim fnl As Integer = If(tag.Version.Major = 2, 3, 4)
+                Dim frameNameLength As Integer = If(tag.Version.Major = 2, 3, 4)
                 'Lese die Frames aus
                 Dim currentFrame As New Frame(tag)
-                currentFrame.Name = ByteArrayToString(br.ReadBytes(fnl))
+                currentFrame.Name = ByteArrayToString(br.ReadBytes(frameNameLength))
                 'Abbruch erkennen
-                If currentFrame.Name = New String(Chr(0), fnl) Then
+                If currentFrame.Name = New String(Chr(0), frameNameLength) Then
                     Exit Do
                 End If
                 If Text.RegularExpressions.Regex.Match(currentFrame.Name, "[^A-Z0-9]").Success Then
@@ -141,7 +141,7 @@ Public Class ID3
                 End If
                 ' Only version 2.4 writes frame sizes synchsafe; 2.2 and 2.3 write a plain integer as
                 ' long as the frame name, and 2.2 frames carry no flag bytes.
-                currentFrame.Size = If(tag.Version.Major = 4, readSynch4(br), readInteger(br, fnl))
+                currentFrame.Size = If(tag.Version.Major = 4, readSynch4(br), readInteger(br, frameNameLength))
                 If tag.Version.Major > 2 Then
                     currentFrame.Flags0 = br.ReadByte()
                     currentFrame.Flags1 = br.ReadByte()
@@ -163,7 +163,7 @@ Public Class ID3
                     Exit Do
                 End Try
                 result.Add(currentFrame)
-            Loop While (br.BaseStream.Position <= Convert.ToInt64(tag.Size))
+            Loop While (br.BaseStream.Position <= tag.Size)
         Finally
             fs.Close()
         End Try
@@ -179,7 +179,7 @@ Public Class ID3
         If count < 0 Then
             count = 0
         End If
-        Return br.ReadBytes(CInt(Math.Min(CLng(count), remaining)))
+        Return br.ReadBytes(CInt(Math.Min(count, remaining)))
     End Function
 
     Private Shared Function ByteArrayToString(ByVal Data() As Byte) As String
@@ -207,14 +207,13 @@ Public Class ID3
     Private Shared Function getExtendedHeader(ByVal br As BinaryReader) As ExtendedHeader
         Dim ret As New ExtendedHeader()
         ret.Size = readSynch4(br)
-        ret.FlagCount = Convert.ToInt32(br.ReadByte())
+        ret.FlagCount = br.ReadByte()
         ret.Flags = br.ReadByte()
         If ret.isUpdate Then
             br.ReadByte()
         End If
         If ret.CRCPresent Then
-            Dim data As Integer = 0
-            If Not Convert.ToInt32(br.ReadByte()) = &H5 Then
+            If Not br.ReadByte() = &H5 Then
                 Throw New Exception()
             End If
             ret.CRC = readSynch5(br)
@@ -224,7 +223,7 @@ Public Class ID3
             br.ReadByte()
             ret.RestrictionFlags = br.ReadByte()
         End If
-        Return (ret)
+        Return ret
     End Function
 
     Private Shared Function readInteger(ByVal br As BinaryReader, ByVal count As Integer) As Integer
