@@ -6,8 +6,8 @@ Public Class Media
         Private sFilename As String
         Private sTitle As String
         Private iLength As Integer
-        Private aArtist As String
-        Private aAlbum As String
+        Private sArtist As String
+        Private sAlbum As String
 
         Private mNextMedia As mediaElement
         Private mPrevMedia As mediaElement
@@ -45,13 +45,13 @@ Public Class Media
 
         ReadOnly Property Artist() As String
             Get
-                Return aArtist
+                Return sArtist
             End Get
         End Property
 
         ReadOnly Property Album() As String
             Get
-                Return aAlbum
+                Return sAlbum
             End Get
         End Property
 
@@ -65,8 +65,8 @@ Public Class Media
             sFilename = filename
             sTitle = title
             iLength = length
-            aAlbum = album
-            aArtist = artist
+            sAlbum = album
+            sArtist = artist
         End Sub
 
     End Class
@@ -180,8 +180,8 @@ Public Class Media
         Dim album As String = ""
         Dim title As String = IO.Path.GetFileNameWithoutExtension(filename)
 
-        Dim _e = ".mp3;.avi;.mpg;.mpeg;.wav;.mid;.midi;.wav;.wma;.wmv".Split(";")
-        If Not _e.Contains(IO.Path.GetExtension(filename).ToLower()) Then
+        Dim exts = ".mp3;.avi;.mpg;.mpeg;.wav;.mid;.midi;.wav;.wma;.wmv".Split(";")
+        If Not exts.Contains(IO.Path.GetExtension(filename).ToLower()) Then
             Return Nothing
         End If
 
