@@ -72,7 +72,7 @@ Public Class Playlist
                     Else
                         fn = New IO.DirectoryInfo(playlistFolder + Path.DirectorySeparatorChar + current)
                     End If
-                    Dim tags = ID3.getID3V2Tag(fn.FullName)
+                    ID3.getID3V2Tag(fn.FullName)
                     pl.addFile(Controller.instance(Nothing).Library.addMediaElement(fn.FullName))
                 End If
             End While
@@ -155,29 +155,29 @@ Public Class Playlist
             Return Nothing
         End If
         Dim current As Integer = entries.IndexOf(nowPlaying)
-        Dim _t As Media.mediaElement
+        Dim nextItem As Media.mediaElement
         If media Is Nothing Then
             If bShuffle Then
-                _t = entries(New System.Random().Next(0, entries.Count))
+                nextItem = entries(New System.Random().Next(0, entries.Count))
             Else
                 If current < 0 Then
-                    _t = firstItem
+                    nextItem = firstItem
                 ElseIf current + 1 < Length Then
-                    _t = entries(current + 1)
+                    nextItem = entries(current + 1)
                 Else
-                    _t = firstItem
+                    nextItem = firstItem
                 End If
             End If
         Else
-            _t = media
+            nextItem = media
         End If
 
-        _t.prevMedia = nowPlaying
+        nextItem.prevMedia = nowPlaying
         If Not nowPlaying Is Nothing Then
-            nowPlaying.nextMedia = _t
+            nowPlaying.nextMedia = nextItem
         End If
-        nowPlaying = _t
-        Return _t
+        nowPlaying = nextItem
+        Return nextItem
     End Function
     Public Function getPrev() As Media.mediaElement
         nowPlaying = nowPlaying.prevMedia
