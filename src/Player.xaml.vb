@@ -89,15 +89,15 @@ Class Player
 #End Region
 
 #Region "Playstatus changing"
-    Public Sub changePlayStatus(ByVal prop As Boolean)
+    Public Sub changePlayStatus(ByVal playing As Boolean)
         ' The value is inverted: while playing, the pause image shows; otherwise the play image
-        ' does. changeStatus uses part1 when its flag is True.
-        changeStatus(imgPlay, Not prop, "Knob%20Play.png", "Knob%20Pause.png")
+        ' does. changeStatus uses trueImage when its flag is True.
+        changeStatus(imgPlay, Not playing, "Knob%20Play.png", "Knob%20Pause.png")
     End Sub
 
 
-    Public Sub changeStatus(ByVal source As Object, ByVal prop As Boolean, ByVal part1 As String, ByVal part2 As String)
-        source.Source = getImageSource(IIf(prop, "pack://application:,,,/images/" & part1, "pack://application:,,,/images/" & part2))
+    Public Sub changeStatus(ByVal source As Object, ByVal flag As Boolean, ByVal trueImage As String, ByVal falseImage As String)
+        source.Source = getImageSource(IIf(flag, "pack://application:,,,/images/" & trueImage, "pack://application:,,,/images/" & falseImage))
     End Sub
 
     Private Function getImageSource(ByVal path As String) As ImageSource
