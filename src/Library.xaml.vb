@@ -8,14 +8,14 @@ Public Class Library
 
     Dim mousePosition As Windows.Point
     Dim searchThread As Thread
-    Dim stf As searchThreadFinished
+    Dim searchFinishedCallback As searchThreadFinished
     Dim items As List(Of Media.mediaElement)
     Dim searchNumber As Integer
     Dim displayNumber As Integer
 
     Public Sub New()
         InitializeComponent()
-        stf = New searchThreadFinished(AddressOf searchFinished)
+        searchFinishedCallback = New searchThreadFinished(AddressOf searchFinished)
         lvPlaylist.ItemsSource = Playr.Controller.instance(Nothing).Playlist.items
     End Sub
 
@@ -49,7 +49,7 @@ Public Class Library
         items = Playr.Controller.instance(Nothing).Library.searchMediaFiles(q)
         If searchNumber <> current Then Exit Sub
         ' Posted through the list's dispatcher so ItemsSource is set on the UI thread.
-        Me.lvSearch.Dispatcher.BeginInvoke(stf)
+        Me.lvSearch.Dispatcher.BeginInvoke(searchFinishedCallback)
     End Sub
 
     Private Sub btnSearch_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnSearch.Click
