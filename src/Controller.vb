@@ -144,7 +144,7 @@ Public Class Controller
     ''' resets the field.
     ''' </summary>
     Public Function isCharmapVisible() As Boolean
-        Return If(charmapWindow Is Nothing, False, True)
+        Return charmapWindow IsNot Nothing
     End Function
 
 
