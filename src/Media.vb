@@ -6,8 +6,8 @@ Public Class Media
         Private sFilename As String
         Private sTitle As String
         Private iLength As Integer
-        Private sArtist As String
-        Private sAlbum As String
+        Private aArtist As String
+        Private aAlbum As String
 
         Private mNextMedia As mediaElement
         Private mPrevMedia As mediaElement
@@ -45,13 +45,13 @@ Public Class Media
 
         ReadOnly Property Artist() As String
             Get
-                Return sArtist
+                Return aArtist
             End Get
         End Property
 
         ReadOnly Property Album() As String
             Get
-                Return sAlbum
+                Return aAlbum
             End Get
         End Property
 
@@ -65,8 +65,8 @@ Public Class Media
             sFilename = filename
             sTitle = title
             iLength = length
-            sAlbum = album
-            sArtist = artist
+            aAlbum = album
+            aArtist = artist
         End Sub
 
     End Class
